@@ -480,7 +480,7 @@ Friend Class CommandoXML
             DeleteNode = False
         End Try
     End Function
-    Private Function WriteNode(ByVal strQueryString As String, ByVal vntNewNodeValue) As Boolean
+    Private Function WriteNode(ByVal strQueryString As String, ByVal vntNewNodeValue As Object) As Boolean
         '   queries the DOMDocument for specific nodes then writes
         '   specific values to the desired node
         'https://docs.microsoft.com/en-us/windows/desktop/api/msxml/nf-msxml-domdocument-selectsinglenode
@@ -511,7 +511,7 @@ Friend Class CommandoXML
             WriteAttribute = False
         End Try
     End Function
-    Private Function WriteCDataSection(ByVal strQueryString As String, ByVal vntNewCDataValue) As Boolean
+    Private Function WriteCDataSection(ByVal strQueryString As String, ByVal vntNewCDataValue As Object) As Boolean
         '   queries the DOMDocument for specific nodes, then writes
         '	the specified value into the CDataSection of the node
         '   does not support specification of a node with more than one
@@ -834,7 +834,7 @@ Friend Class CommandoXML
             GetChildNode = vbNullString
         End Try
     End Function
-    Public Function CountChildNodes(ByVal ndNode, ByVal strNodeName As String) As Integer
+    Public Function CountChildNodes(ByVal ndNode As Object, ByVal strNodeName As String) As Integer
         '   returns a count of how many elements in the
         '   current node branch have the strNodeName associated
         '	with them. Returns 0 if no nodes were found
@@ -945,7 +945,7 @@ Friend Class CommandoXML
         End Try
 
     End Sub
-    Private Function AddNode(ByVal xmlRelative, ByVal strID As String, ByVal ndName As String, Optional ByVal vntNewNodeValue As String = "", Optional ByVal strNewAttributeName As String = "", Optional ByVal vntNewAttributeValue As String = "", Optional ByVal norRelationship As NodeRelationshipConstant = NodeRelationshipConstant.norCHILD)
+    Private Function AddNode(ByVal xmlRelative As Object, ByVal strID As String, ByVal ndName As String, Optional ByVal vntNewNodeValue As String = "", Optional ByVal strNewAttributeName As String = "", Optional ByVal vntNewAttributeValue As String = "", Optional ByVal norRelationship As NodeRelationshipConstant = NodeRelationshipConstant.norCHILD)
         '   adds a child node to the XMLDoc at the position
         '  relative to the supplied xmlRelative node.  If the relative object is
         '  Nothing, then the node defaults to being added to the rootnode

@@ -219,7 +219,7 @@ MY_ERROR:
     Public Function TrimNull(ByVal strItem As String) As String
         Dim Pos As Long
         Try
-            Pos = InStr(strItem, Chr$(0))
+            Pos = InStr(strItem, Chr(0))
             ' Anything after the first null is dropped, and text without a null is returned
             ' unchanged.
             If Pos > 0 Then
