@@ -707,12 +707,12 @@ Friend Class CommandoXML
                 '   for each found node, scan its attributes for the matching
                 '   attribute/value pair.
                 '   If a match is found, return the parentNode
-                For j = 0 To ndList(i).Item(i).Attributes.Length - 1
+                For j = 0 To ndList.Item(i).Attributes.Length - 1
                     ' Both the attribute name and the value are compared without regard to
                     ' case, so id="ABC" matches a search for "ID" with "abc".
-                    If ndList(i).Item(i).Attributes.Item(j).nodeName.ToString.ToUpper = strAttName.ToString.ToUpper And _
-                                ndList(i).Item(i).Attributes.Item(j).nodeValue.ToString.ToUpper = strAttValue.ToString.ToUpper Then
-                        GetNodeFromAttribute = ndList(i).Item(i)
+                    If ndList.Item(i).Attributes.Item(j).nodeName.ToString.ToUpper = strAttName.ToString.ToUpper And _
+                                ndList.Item(i).Attributes.Item(j).nodeValue.ToString.ToUpper = strAttValue.ToString.ToUpper Then
+                        GetNodeFromAttribute = ndList.Item(i)
                         Exit Function
                     End If
                 Next j
