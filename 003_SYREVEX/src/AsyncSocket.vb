@@ -111,6 +111,10 @@ Friend Class AsyncSocket
                 ' several socketDataArrival events.
                 strData = Encoding.Default.GetString(state.Buffer, 0, num)
                 RaiseEvent socketDataArrival(m_SocketID, strData)
+            Else
+                ' The peer closed the connection, which ends the loop.
+                RaiseEvent socketDisconnected(m_SocketID)
+                Exit Sub
             End If
             ' Re-arms the receive with the same buffer. The next chunk overwrites it only after
             ' the current event has returned.

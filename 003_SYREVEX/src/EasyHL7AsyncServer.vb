@@ -49,7 +49,9 @@ Friend Class EasyHL7AsyncServer
                 oIncoming.Close()
             Else
                 Dim LocalSocketID As String = GetGUID()
-                RaiseEvent ConnectionAccept(New EasyHL7Socket(oIncoming, LocalSocketID, oParentHL7))
+                Dim oSocket As New EasyHL7Socket(oIncoming, LocalSocketID, oParentHL7)
+                RaiseEvent ConnectionAccept(oSocket)
+                oSocket.StartReceiving()
             End If
 
             oMainSocket.BeginAccept(New AsyncCallback(AddressOf onIncomingConnection), oMainSocket)

@@ -47,11 +47,17 @@ Friend Class EasyHL7Socket
         m_LastActivity = oVB.DateAdd(DateInterval.Day, -1, oVB.MyNow())
         m_SocketID = tmp_SocketID
         m_tmpSocket = tmp_Socket
+    End Sub
 
+    ''' <summary>
+    ''' Starts receiving on an accepted socket once its owner has wired the events, so that no
+    ''' data arrives before it is handled.
+    ''' </summary>
+    Friend Sub StartReceiving()
         Dim tmp_StateObject As StateObject
         Dim workSocket As Socket
 
-        workSocket = tmp_Socket
+        workSocket = m_tmpSocket
         tmp_StateObject = New StateObject(oParent.IP_PacketSize)
         tmp_StateObject.WorkSocket = workSocket
 
