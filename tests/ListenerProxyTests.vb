@@ -66,6 +66,17 @@ Public Class ListenerProxyTests
     End Sub
 
     <Fact>
+    Public Sub CutsFramesOutOfTheStream()
+        Dim nReceived As Integer
+        AddHandler oProxy.HL7MessageReceived, Sub(ByRef objHL7Message As ProxyHL7Message) nReceived += 1
+        Assert.True(oProxy.StartListening(nPort), oProxy.LastError)
+        Assert.Equal(BOM & "OK" & EOM & BOM & "OK" & EOM, Exchange(nPort, 2, BOM & MESSAGE & EOM & BOM & MESSAGE & EOM))
+        Assert.Equal(2, nReceived)
+        Assert.Equal(BOM & "OK" & EOM, Exchange(nPort, 1, BOM & MESSAGE.Substring(0, 30), MESSAGE.Substring(30) & EOM))
+        Assert.Equal(3, nReceived)
+    End Sub
+
+    <Fact>
     Public Sub SendsThePingBack()
         Assert.True(oProxy.StartListening(nPort), oProxy.LastError)
         Assert.Equal(BOM & "PING" & EOM, Exchange(nPort, 1, BOM & "PING" & EOM))

@@ -993,8 +993,8 @@ Friend Class ListenerHL7Message
                 HL7MSH_MessageType = sTemp(0)
                 HL7MSH_MessageEvent = sTemp(1)
             Else
-                HL7MSH_MessageType = sTemp(0)
-                HL7MSH_MessageEvent = sTemp(1)
+                HL7MSH_MessageType = ""
+                HL7MSH_MessageEvent = ""
             End If
 
             'Build acknowledgment

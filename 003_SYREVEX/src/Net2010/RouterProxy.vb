@@ -25,9 +25,9 @@ Namespace Net2010
         End Property
         Public Sub New()
             Dim strCliMob, strCliEOB As String
-            strCliMob = ""
+            strCliMob = "".PadLeft(3, Convert.ToChar(2))
             strBOM = strCliMob
-            strCliEOB = ""
+            strCliEOB = "".PadLeft(3, Convert.ToChar(3))
             strEOM = strCliEOB
             MessageBOM = Chr(11)
             MessageEOM = Chr(28) & vbCr
@@ -127,6 +127,7 @@ Namespace Net2010
                 Dim blnValidConnection As Boolean = False
                 Dim strData As String = strHL7Message
                 Dim bPort, bIP As Boolean
+                blnCancelProxy = False
                 If blnIsAPing = False Then
                     If Len(strData) < 20 Then
                         SetError("Invalid HL7 Message")
@@ -650,6 +651,7 @@ Namespace Net2010
 
         Private Sub oRouter_WaitingForDataPacket(ByRef bCancelWaiting As Boolean) Handles oRouter.WaitingForDataPacket
             RaiseEvent WaitingForResponse(Me.ProfileID, blnCancelProxy)
+            bCancelWaiting = blnCancelProxy
         End Sub
     End Class
 
