@@ -37,5 +37,14 @@ Public Class CommandoXMLTests
         Assert.StartsWith("Error loading XML", CStr(oXML.LastError))
         Assert.Contains("Line 2", CStr(oXML.LastError))
         Assert.Contains("<book></catalog>", CStr(oXML.LastError))
+
+        Dim strFile As String = IO.Path.GetTempFileName()
+        Try
+            IO.File.WriteAllText(strFile, "<kept/>")
+            Assert.False(oXML.Save(strFile))
+            Assert.Equal("<kept/>", IO.File.ReadAllText(strFile))
+        Finally
+            IO.File.Delete(strFile)
+        End Try
     End Sub
 End Class

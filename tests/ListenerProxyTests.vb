@@ -59,6 +59,18 @@ Public Class ListenerProxyTests
     End Sub
 
     <Fact>
+    Public Sub KeepsAcceptingAfterAConnectionHandlerThrows()
+        Dim nAccepted As Integer
+        AddHandler oProxy.ConnectionAccepted, Sub()
+                                                  nAccepted += 1
+                                                  If nAccepted = 1 Then Throw New InvalidOperationException("host fault")
+                                              End Sub
+        Assert.True(oProxy.StartListening(nPort), oProxy.LastError)
+        Exchange(nPort, 0)
+        Assert.Equal(BOM & "OK" & EOM, Exchange(nPort, 1, BOM & MESSAGE & EOM))
+    End Sub
+
+    <Fact>
     Public Sub AnswersFailedWhenTheHostRefuses()
         AddHandler oProxy.HL7MessageReceived, Sub(ByRef objHL7Message As ProxyHL7Message) objHL7Message.ThisAcknowledgement = "ERROR"
         Assert.True(oProxy.StartListening(nPort), oProxy.LastError)

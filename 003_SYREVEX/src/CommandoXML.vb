@@ -1176,9 +1176,9 @@ Friend Class CommandoXML
         End Try
     End Function
     ''' <summary>
-    ''' KillFile runs before the write. If it returns False, nothing is written and the existing
-    ''' file is left as it was. If XMLDoc.Save throws after the delete, Save returns False with
-    ''' the error recorded.
+    ''' KillFile runs before the write. If it returns False, or no document is loaded, nothing is
+    ''' written and the existing file is left as it was. If XMLDoc.Save throws after the delete,
+    ''' Save returns False with the error recorded.
     ''' </summary>
     Public Function Save(ByVal strFileName) As Boolean
         '   determine if file exists
@@ -1188,6 +1188,7 @@ Friend Class CommandoXML
 
         Try
             Save = False
+            If Me.XMLDoc Is Nothing Then SetError("No XML document is loaded") : Exit Function
 
             If IsFile(CStr(strFileName)) Then
                 If Not KillFile(CStr(strFileName)) Then

@@ -14,10 +14,7 @@ Friend Class EasyHL7AsyncServer
     End Sub
     Public Function Start() As Boolean
         Dim ipLocal As New System.Net.IPEndPoint(System.Net.IPAddress.Any, CInt(m_SocketPort))
-        If m_Close Then
-            m_Close = False
-            Return False
-        End If
+        m_Close = False
         oMainSocket = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
         Try
             oMainSocket.Bind(ipLocal)
@@ -56,7 +53,13 @@ Friend Class EasyHL7AsyncServer
 
             oMainSocket.BeginAccept(New AsyncCallback(AddressOf onIncomingConnection), oMainSocket)
         Catch ex As Exception
-
+            ' A failure with one connection must not stop the server accepting the next one.
+            If Not m_Close Then
+                Try
+                    CType(ar.AsyncState, System.Net.Sockets.Socket).BeginAccept(New AsyncCallback(AddressOf onIncomingConnection), ar.AsyncState)
+                Catch
+                End Try
+            End If
         End Try
 
     End Sub

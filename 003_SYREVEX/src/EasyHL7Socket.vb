@@ -280,21 +280,25 @@ Friend Class EasyHL7Socket
     End Sub
     'Connection Complete (Async)
     Private Sub onConnectionComplete(ByVal ar As IAsyncResult)
-        m_tmpSocket = CType(ar.AsyncState, Socket)
-        m_tmpSocket.EndConnect(ar)
-        m_LastActivity = oVB.MyNow()
-        RaiseEvent socketConnected("null")
-        'Begin the Data Arrival Loop
+        Try
+            m_tmpSocket = CType(ar.AsyncState, Socket)
+            m_tmpSocket.EndConnect(ar)
+            m_LastActivity = oVB.MyNow()
+            RaiseEvent socketConnected("null")
+            'Begin the Data Arrival Loop
 
-        Dim tmp_StateObject As StateObject
-        Dim workSocket As Socket
+            Dim tmp_StateObject As StateObject
+            Dim workSocket As Socket
 
-        workSocket = m_tmpSocket
-        tmp_StateObject = New StateObject(oParent.IP_PacketSize)
-        tmp_StateObject.WorkSocket = workSocket
+            workSocket = m_tmpSocket
+            tmp_StateObject = New StateObject(oParent.IP_PacketSize)
+            tmp_StateObject.WorkSocket = workSocket
 
-        workSocket.BeginReceive(tmp_StateObject.Buffer, 0, tmp_StateObject.BufferSize, SocketFlags.None, New System.AsyncCallback(AddressOf onDataArrival), tmp_StateObject)
-
+            workSocket.BeginReceive(tmp_StateObject.Buffer, 0, tmp_StateObject.BufferSize, SocketFlags.None, New System.AsyncCallback(AddressOf onDataArrival), tmp_StateObject)
+        Catch ex As Exception
+            ' A refused connect, or a socket with no listener to receive for, ends here.
+            RaiseEvent socketDisconnected(m_SocketID)
+        End Try
     End Sub
 
     Public ReadOnly Property LastActivity() As Date

@@ -378,7 +378,7 @@ Friend Class HL7Listener
         Catch xx As Exception
             SetError(xx.ToString)
             MyListener = Nothing
-            Return True
+            Return False
         End Try
     End Function
     Public Function MyIPV4Addresses() As SortedList

@@ -47,7 +47,7 @@ Module modAlraRixCommon
         Try
             ' The name is 14 timestamp digits, then a 4-digit counter, then an optional extension.
             ' For example, counter 7 adds "0007". The static state is shared by every caller.
-            sCurrentDT = Format(oVB.MyNow, "yyyyMMddhhmmss")
+            sCurrentDT = Format(oVB.MyNow, "yyyyMMddHHmmss")
             If sCurrentDT <> CurrentDT Then ' If the date part is different
                 CurrentDT = sCurrentDT
                 lCount = 1
