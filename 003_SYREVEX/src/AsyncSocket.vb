@@ -63,13 +63,16 @@ Friend Class AsyncSocket
             Dim data() As Byte = Encoding.Default.GetBytes(tmp_Data)
             m_tmpSocket.BeginSend(data, 0, data.Length, SocketFlags.None, AddressOf onSendComplete, state)
         Catch ex As Exception
-
+            SetError(ex.Message)
         End Try
 
     End Sub
 
     Public Sub Close()
-        m_tmpSocket.Shutdown(SocketShutdown.Both)
+        Try
+            m_tmpSocket.Shutdown(SocketShutdown.Both)
+        Catch ex As Exception
+        End Try
         m_tmpSocket.Close()
         ' A closed Socket cannot be connected again, so a new one is created to keep Connect
         ' usable after Close.
@@ -137,6 +140,11 @@ Friend Class AsyncSocket
     Private Sub onSendComplete(ByVal ar As IAsyncResult)
         Dim state As StateObject = CType(ar.AsyncState, StateObject)
         Dim objsocket As Socket = state.WorkSocket
+        Try
+            objsocket.EndSend(ar)
+        Catch ex As Exception
+            SetError(ex.Message)
+        End Try
     End Sub
 
     Private Sub onConnectionComplete(ByVal ar As IAsyncResult)

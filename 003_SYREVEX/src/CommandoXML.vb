@@ -225,9 +225,8 @@ Friend Class CommandoXML
             Select Case mpavCurrentParserVersion
                 Case ParserVersionConstant.cxV20
                     strObjectPrefix = "Msxml"
-                ' The created name carries only the prefix and no version suffix. So 2.6, 3.0
-                ' and 4.0 all create "Msxml2.DOMDocument", and 2.0 creates
-                ' "Msxml.DOMDocument".
+                ' 2.6 and 3.0 create "Msxml2.DOMDocument" and 2.0 creates "Msxml.DOMDocument".
+                ' 4.0 has no name without its version, so it keeps the ".4.0" suffix.
                 Case ParserVersionConstant.cxV26, ParserVersionConstant.cxV30, ParserVersionConstant.cxV40
                     strObjectPrefix = "Msxml2"
                 Case Else
@@ -239,6 +238,7 @@ Friend Class CommandoXML
 
             '   form the new name for the object
             strTmpObjectName = strObjectPrefix & "." & strObjectName
+            If mpavCurrentParserVersion = ParserVersionConstant.cxV40 Then strTmpObjectName &= ".4.0"
 
             '   actually initialize the parser as an object,
             '   return the object

@@ -250,7 +250,7 @@ Friend Class HL7Listener
                 ' The port cannot change while listening, because the controller was built with
                 ' the old port.
                 If .CurrentState = HL7ListenerState.Listening Then SetError("Invalid object state!") : Throw New Exception("Invalid Object State! Listener is Busy") : Exit Property
-                If value <= 0 Or value > 65536 Then SetError("Invalid system port number! Must be between 1 and 65536") : Throw New Exception("Invalid system port number! Must be between 1 and 65536") : Exit Property
+                If value <= 0 Or value > 65535 Then SetError("Invalid system port number! Must be between 1 and 65535") : Throw New Exception("Invalid system port number! Must be between 1 and 65535") : Exit Property
                 .PortNumber = value
             End With
         End Set

@@ -128,6 +128,7 @@ Friend Class HL7Listeners
             ' Update the object dblBytesReceived property:
             With MyManager
                 .dblBytesReceived += ErrorPacket.Length
+                .lngInvalidMessages += 1
             End With
         Catch ex As Exception
             With MyManager
@@ -512,6 +513,7 @@ Friend Class HL7Listeners
             ClearErrors()
 
             tmpListener = DirectCast(m_ListenersCol(strListenerGUID), HL7Listener)
+            If tmpListener Is Nothing Then SetError("Invalid ListenerID") : Return False
             ' Stop errors are ignored so the listener is still taken out of the list.
             Try
                 With tmpListener

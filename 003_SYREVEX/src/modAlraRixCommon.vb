@@ -149,7 +149,7 @@ Module modAlraRixCommon
         If Len(sExpression) = 0 Then
             SafeSplit = New String(0) {}
         Else
-            SafeSplit = Split(sExpression, sDelimiter, CInt(nLimit), CompareMethod.Binary)
+            SafeSplit = Split(sExpression, sDelimiter, CInt(nLimit), Compare)
         End If
         Exit Function
 MY_ERROR:

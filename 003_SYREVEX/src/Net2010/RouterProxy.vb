@@ -231,20 +231,28 @@ Namespace Net2010
                     If .WaitForDataPacket(2000) = False Then
                         If blnCancelProxy Then
                             Me.SetError("Cancelled waiting for Acknowledgement from remote host")
+                            .Disconnect()
+                            oRouter = Nothing
                             Return False
                         Else
                             Me.SetError("Timed out waiting for remote host acknowledgement")
+                            .Disconnect()
+                            oRouter = Nothing
                             Return False
                         End If
                     End If
                     If blnIsAPing = False Then
                         If .LastDataPacket <> SuccessACK() Then
                             Me.SetError("The Ultraport Router Returned a failed acknowledgement!")
+                            .Disconnect()
+                            oRouter = Nothing
                             Return False
                         End If
                     Else
                         If .LastDataPacket <> strData Then
                             Me.SetError("The Ultraport Router Returned a failed PING acknowledgement!")
+                            .Disconnect()
+                            oRouter = Nothing
                             Return False
                         End If
                     End If
