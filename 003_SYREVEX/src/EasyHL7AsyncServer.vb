@@ -22,6 +22,7 @@ Friend Class EasyHL7AsyncServer
             oMainSocket.BeginAccept(New AsyncCallback(AddressOf onIncomingConnection), oMainSocket)
             Return True
         Catch ex As Exception
+            oMainSocket.Close()
             Return False
         End Try
     End Function

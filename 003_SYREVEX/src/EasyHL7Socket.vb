@@ -233,7 +233,7 @@ Friend Class EasyHL7Socket
                 Else
                     'Normal Socket Comm (Buffer Size is Unknown)
                     If oParent.ReceiveBinaryData Then
-                        ReDim baMessage(n)
+                        ReDim baMessage(n - 1)
                         Array.Copy(tmp_StateObject.Buffer, baMessage, n)
                         RaiseEvent socketBinaryDataArrival(m_SocketID, baMessage, n, strReply)
                     Else
@@ -275,6 +275,10 @@ Friend Class EasyHL7Socket
 
         tmp_StateObject = CType(ar.AsyncState, StateObject)
         workSocket = tmp_StateObject.WorkSocket
+        Try
+            workSocket.EndSend(ar)
+        Catch ex As Exception
+        End Try
 
         m_LastActivity = oVB.MyNow()
     End Sub

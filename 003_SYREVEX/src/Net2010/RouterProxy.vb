@@ -114,6 +114,7 @@ Namespace Net2010
                 If nLen <> 3 Then Return False
                 For nCurrentPosition = 0 To UBound(strSplit)
                     intValue = CInt(strSplit(nCurrentPosition))
+                    If intValue < 0 Or intValue > 255 Then Return False
                 Next
                 Return True
             Catch ex As Exception
@@ -467,6 +468,7 @@ Namespace Net2010
                         End If
                     Else
                         If .LastDataPacket <> strData Then
+                            Me.SetError("The Ultraport Router Returned a failed PING acknowledgement!")
                             .Disconnect()
                             oRouter = Nothing
                             Return False
