@@ -149,8 +149,6 @@ Public Class ListenerProxy
     End Function
 
     Private Sub ResetListener()
-        Dim strBuffer As String
-
         Try
 
             ' All listeners are removed, so this instance never holds more than one.
@@ -167,14 +165,11 @@ Public Class ListenerProxy
             strListenerGUID = MyListeners.AddListener("Default Listener")
             oListener = MyListeners.Listener(strListenerGUID)
 
-            strBuffer = ""
-
             With oListener
                 ' PadLeft on an empty string gives three copies of the pad character. So BOM is
                 ' three characters of code 2 and EOM is three of code 3.
-                .BOM = strBuffer.PadLeft(3, Convert.ToChar(2))
-                strBuffer = ""
-                .EOM = strBuffer.PadLeft(3, Convert.ToChar(3))
+                .BOM = "".PadLeft(3, Convert.ToChar(2))
+                .EOM = "".PadLeft(3, Convert.ToChar(3))
                 .IsNativeIPListener = False
                 .IP_PacketSize = 4096
                 .IsProxy = True

@@ -40,12 +40,10 @@ Friend Class AsyncSocket
         m_SocketID = tmp_SocketID
         m_tmpSocket = tmp_Socket
         nPacketSize = intPacketSize
-        Dim objsocket As Socket
-        objsocket = tmp_Socket
         Dim state As StateObject = New StateObject(intPacketSize)
-        state.WorkSocket = objsocket
+        state.WorkSocket = tmp_Socket
         ' Receiving starts immediately, so the socket passed in must already be connected.
-        objsocket.BeginReceive(state.Buffer, 0, state.BufferSize, SocketFlags.None, AddressOf onDataArrival, state)
+        tmp_Socket.BeginReceive(state.Buffer, 0, state.BufferSize, SocketFlags.None, AddressOf onDataArrival, state)
 
     End Sub
 
@@ -85,10 +83,8 @@ Friend Class AsyncSocket
         ' the caller.
         Dim endPoint As IPEndPoint = New IPEndPoint(IPAddress.Parse(hostIP), hostPort)
 
-        Dim state As Socket = m_tmpSocket
-
         Try
-            state.BeginConnect(endPoint, AddressOf onConnectionComplete, state)
+            m_tmpSocket.BeginConnect(endPoint, AddressOf onConnectionComplete, m_tmpSocket)
             Return True
         Catch ex As Exception
             SetError(ex.Message)
@@ -195,7 +191,7 @@ Friend Class AsyncSocket
     Public ReadOnly Property Connected() As Boolean
         Get
             Try
-                Return CBool(m_tmpSocket.Connected)
+                Return m_tmpSocket.Connected
             Catch ex As Exception
             End Try
             Return False
@@ -204,8 +200,7 @@ Friend Class AsyncSocket
 
     Public ReadOnly Property SocketID() As String
         Get
-            Dim strID As String = m_SocketID
-            Return strID
+            Return m_SocketID
         End Get
     End Property
 

@@ -183,7 +183,7 @@ Friend Class SimpleClient
 
             ThrdProcessdData = Nothing
 
-            Return CBool(strLastDataPacket.Length > 0)
+            Return strLastDataPacket.Length > 0
 
         Catch ex As Exception
             Return False
@@ -338,11 +338,11 @@ Friend Class SimpleClient
             End If
 
             Dim I As Integer
-            Dim strIP As IPAddress
+            Dim objIP As IPAddress
 
             For I = 0 To IPAddresses.Count - 1
-                strIP = CType(IPAddresses.GetByIndex(I), IPAddress)
-                If OpenConnection(strIP.ToString, nPortNumber) Then
+                objIP = CType(IPAddresses.GetByIndex(I), IPAddress)
+                If OpenConnection(objIP.ToString, nPortNumber) Then
                     Return True
                 End If
             Next
@@ -401,7 +401,7 @@ Friend Class SimpleClient
 
                 .ClearErrors()
 
-                Dim blnTest As Boolean = .Connect(IPAddressString, nPortNumber)
+                .Connect(IPAddressString, nPortNumber)
 
                 ' Connect is asynchronous. IsError only holds failures raised while starting the
                 ' connect. Failures reported later land in AsyncSocket's own error state.
@@ -413,15 +413,15 @@ Friend Class SimpleClient
                 If Not .Connected Then
                     ' Spins without sleeping for up to ConnectionTimeOut ms, 300 by default,
                     ' waiting for the callback to complete the connect.
-                    Dim dtStartTime As DateTime = DateTime.Now.AddMilliseconds(ConnectionTimeOut)
-                    While DateTime.Now <= dtStartTime
+                    Dim dtEndTime As DateTime = DateTime.Now.AddMilliseconds(ConnectionTimeOut)
+                    While DateTime.Now <= dtEndTime
                         If .Connected Then Exit While
                     End While
                 End If
 
                 If .Connected Then strLastIPConnected = IPAddressString
 
-                Return CBool(.Connected)
+                Return .Connected
 
             End With
 
@@ -454,7 +454,7 @@ Friend Class SimpleClient
             Try
                 ' MySocket is Nothing before the first OpenConnection. The exception is caught and
                 ' reported as not connected.
-                Return CBool(MySocket.Connected)
+                Return MySocket.Connected
             Catch ex As Exception
                 Return False
             End Try

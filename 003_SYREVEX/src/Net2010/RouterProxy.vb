@@ -24,11 +24,8 @@ Namespace Net2010
             End Set
         End Property
         Public Sub New()
-            Dim strCliMob, strCliEOB As String
-            strCliMob = "".PadLeft(3, Convert.ToChar(2))
-            strBOM = strCliMob
-            strCliEOB = "".PadLeft(3, Convert.ToChar(3))
-            strEOM = strCliEOB
+            strBOM = "".PadLeft(3, Convert.ToChar(2))
+            strEOM = "".PadLeft(3, Convert.ToChar(3))
             MessageBOM = Chr(11)
             MessageEOM = Chr(28) & vbCr
 
@@ -124,10 +121,8 @@ Namespace Net2010
         Private Function _SendHL7MessageRemote(ByVal strSendToIp As String, ByVal intPortNumber As Integer, ByVal strHL7Message As String, Optional ByVal blnIsAPing As Boolean = False) As Boolean
             Try
                 Dim nExamine As Integer
-                Dim strLast As String = ""
                 Dim blnValidConnection As Boolean = False
                 Dim strData As String = strHL7Message
-                Dim bPort, bIP As Boolean
                 blnCancelProxy = False
                 If blnIsAPing = False Then
                     If Len(strData) < 20 Then
@@ -135,13 +130,11 @@ Namespace Net2010
                         Return False
                     End If
                 End If
-                bIP = IsValidIP(strSendToIp)
-                If bIP = False Then
+                If IsValidIP(strSendToIp) = False Then
                     SetError("Invalid destination IP address!")
                     Return False
                 End If
-                bPort = ValidPortNumber(intPortNumber)
-                If bPort = False Then
+                If ValidPortNumber(intPortNumber) = False Then
                     SetError("Invalid port number.")
                     Return False
                 End If
@@ -336,7 +329,6 @@ Namespace Net2010
         Private Function _SendHL7MessageLocal(ByVal intPortNumber As Integer, ByVal strHL7Message As String, Optional ByVal blnIsAPing As Boolean = False) As Boolean
             Try
                 Dim nExamine As Integer
-                Dim strLast As String = ""
                 Dim blnValidConnection As Boolean = False
                 Dim strData As String = strHL7Message
                 blnCancelProxy = False
