@@ -125,11 +125,9 @@ Friend Class HL7SocketController
         End Get
     End Property
     Public Function Exists(ByVal SocketID As String) As Boolean
-        Dim socletRef As EasyHL7Socket
         Try
             ' This relies on Item returning Nothing for a missing key.
-            socletRef = Me.Item(SocketID)
-            If socletRef Is Nothing Then
+            If Me.Item(SocketID) Is Nothing Then
                 Return False
             Else
                 Return True

@@ -783,7 +783,7 @@ Friend Class CommandoXML
                 '   loop through all the child nodes
                 chldTmp = ndNode.childnodes
                 For i = 0 To chldTmp.Length - 1
-                    If CStr(chldTmp(i).nodeName.ToString.ToUpper) = CStr(strTmpNodeName) Then
+                    If chldTmp(i).nodeName.ToString.ToUpper = strTmpNodeName Then
                         '   the node exists
                         IsChildNode = True
                         chldTmp = Nothing

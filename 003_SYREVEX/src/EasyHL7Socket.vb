@@ -90,7 +90,6 @@ Friend Class EasyHL7Socket
 
             workSocket.BeginSend(bytData, 0, bytData.Length, SocketFlags.None, New System.AsyncCallback(AddressOf onSendComplete), tmp_StateObject)
         Catch ex As Exception
-            Dim strt = ex.Message
         End Try
     End Sub
 

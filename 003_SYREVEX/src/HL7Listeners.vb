@@ -285,13 +285,8 @@ Friend Class HL7Listeners
     Private Sub onReplySent(ByVal ListenerGUID As String, ByVal strReply As String)
         Try
             ' Do nothing for now
-            With MyManager
-            End With
-
         Catch ex As Exception
             ' Do nothing
-            With MyManager
-            End With
         End Try
         RaiseEvent ReplySent(ListenerGUID, strReply)
     End Sub

@@ -110,11 +110,7 @@ Friend Class ListenerHL7Message
             Dim strWork As String
             Dim sTemp() As String
             Dim sMessPart() As String
-            Dim lThisPart As Integer
-            Dim lTempLength As Integer
             strWork = Replace(Mid(strCallBack, CallBackBOM.Length + 1), CallBackEOM, "")
-            lThisPart = 0
-            lTempLength = 0
             ClearErrors()
             ' Sections in order are message, acknowledgement, listener settings, incoming MSH, ACK
             ' MSH and MSA. BuildThisCallBack ends the last section with a section delimiter, so a
@@ -945,15 +941,6 @@ Friend Class ListenerHL7Message
             ' Padding to 16 entries makes missing trailing fields come out as empty strings
             ' instead of raising an index error. For example, an MSH with only 11 pieces leaves
             ' index 11, the version, empty.
-            ReDim sFields2(15)
-            For lThisPart = 0 To 15
-                If lThisPart <= sFields.GetUpperBound(0) Then
-                    sFields2(lThisPart) = sFields(lThisPart)
-                Else
-                    sFields2(lThisPart) = ""
-                End If
-            Next
-
             ReDim sFields2(15)
             For lThisPart = 0 To 15
                 If lThisPart <= sFields.GetUpperBound(0) Then

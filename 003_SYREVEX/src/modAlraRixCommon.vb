@@ -18,12 +18,10 @@ Module modAlraRixCommon
     Public Function GetFileName(ByVal strPathName As String) As String
         Try
             Dim Start As Long
-            Dim strTemp As String = ""
             Start = InStrRev(strPathName, "\")
             ' Only a backslash counts as a separator, and a name with none is returned whole.
             If Start = 0 Then GetFileName = strPathName : Exit Function
-            strTemp = oVB.Mid(strPathName, Start + 1)
-            GetFileName = strTemp
+            GetFileName = oVB.Mid(strPathName, Start + 1)
         Catch ex As Exception
             GetFileName = ""
         End Try
@@ -73,15 +71,13 @@ Module modAlraRixCommon
     End Function
 
     Public Function MakeDirectory(ByVal strFullPath As String) As Boolean
-        Dim blnRet As Boolean = False
         Try
             ' An empty path returns False, and an existing folder returns True without creating
             ' anything. Success is judged by whether the folder exists afterwards.
             If strFullPath.Length = 0 Then Exit Function
             If IsFolder(strFullPath) = True Then MakeDirectory = True : Exit Function
             System.IO.Directory.CreateDirectory(strFullPath)
-            blnRet = System.IO.Directory.Exists(strFullPath)
-            MakeDirectory = blnRet
+            MakeDirectory = System.IO.Directory.Exists(strFullPath)
         Catch
             MakeDirectory = False
         End Try
@@ -98,7 +94,7 @@ Module modAlraRixCommon
             ' Matching is case-sensitive and keeps only digits plus cExtraChrs. For example,
             ' "a1-2b" gives "12", or "1-2" with "-" as an extra. Input with no match returns "0",
             ' not "".
-            If retVal > 0 Then Numformat = Numformat + CStr(cHelp)
+            If retVal > 0 Then Numformat = Numformat + cHelp
         Next
         If Numformat = "" Then Numformat = "0"
     End Function
@@ -244,13 +240,11 @@ MY_ERROR:
     ' *********************************************************************
     Public Function SQuote(ByVal x) As String
         Dim Pos As Long
-        Dim sReplace As String
 
         ' Appending "" turns Nothing into "", so Nothing gives just two quotes. Each ' is doubled,
         ' so it's becomes 'it''s'.
         SQuote = x & ""
-        sReplace = "'"
-        Pos = InStr(SQuote, sReplace)
+        Pos = InStr(SQuote, "'")
 
         If (Pos > 0) Then
             SQuote = Replace(SQuote, "'", "''")
@@ -260,8 +254,7 @@ MY_ERROR:
 
     Public Function modCreateGuid() As String
         Try
-            Dim sGuid As String = (System.Guid.NewGuid.ToString.Replace("-", "")).ToUpper
-            modCreateGuid = sGuid
+            modCreateGuid = System.Guid.NewGuid.ToString.Replace("-", "").ToUpper
         Catch Ex As Exception
             ' Timer is seconds since midnight, so this fallback is not unique.
             modCreateGuid = Microsoft.VisualBasic.Timer.ToString.ToUpper

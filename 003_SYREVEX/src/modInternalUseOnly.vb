@@ -60,7 +60,7 @@ Module modInternalUseOnly
             Dim ldecimal As Long
             ldecimal = CLng(pv_sDecimal)
             ' CByte limits values to 0 to 255, and anything else or non-numeric text returns "".
-            ' Digits are not padded, so "255" gives "0xFF" and "10" gives "0xA".
+            ' Hex pads to two digits, so "255" gives "0xFF" and "10" gives "0x0A".
             Dim strWork As String = oVB.Hex(CByte(ldecimal))
             ToHexStr = "0x" & strWork
         Catch
