@@ -170,18 +170,18 @@ Friend Class SimpleClient
             ' before sending when a fresh reply is expected.
             If strLastDataPacket.Length > 0 Then Return True
 
-            Dim ThrdProcessdData As Thread
-            ThrdProcessdData = New Thread(AddressOf _WaitForDataPacket)
-            ThrdProcessdData.IsBackground = True
-            ThrdProcessdData.Start()
+            Dim ThrdWaitForDataPacket As Thread
+            ThrdWaitForDataPacket = New Thread(AddressOf _WaitForDataPacket)
+            ThrdWaitForDataPacket.IsBackground = True
+            ThrdWaitForDataPacket.Start()
 
             ' The caller polls in 1 ms sleeps until the worker finishes. The total delay is at
             ' most nMilliseconds plus the time spent in WaitingForDataPacket handlers.
-            While ThrdProcessdData.IsAlive
+            While ThrdWaitForDataPacket.IsAlive
                 System.Threading.Thread.Sleep(1)
             End While
 
-            ThrdProcessdData = Nothing
+            ThrdWaitForDataPacket = Nothing
 
             Return strLastDataPacket.Length > 0
 
