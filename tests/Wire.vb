@@ -1,6 +1,10 @@
 Imports System.Net
 Imports System.Net.Sockets
 
+' The socket classes wait by spinning, so test classes run one at a time to keep Mono's thread pool free
+' for the connects they wait on.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Speaks the proxy framing to a listener on 127.0.0.1 with a plain TcpClient.
 ''' </summary>
